@@ -181,6 +181,9 @@ Partial Public Class SYRILIA_2_USB3
     Public Sub New()
         MyBase.New()
 
+        ' This call is required by the designer.
+        InitializeComponent()
+
         ' This must run before the USBDeviceList on the next line is built, because that list
         ' enumerates devices of the driver class given by this GUID.
         CyUSB.CyConst.SetClassGuid("{CDBF8987-75F1-468e-8217-97197F88F773}")

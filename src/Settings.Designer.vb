@@ -80,3 +80,19 @@ Friend NotInheritable Class Settings
         End Set
     End Property
 End Class
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.DorbeTix.Settings
+            Get
+                Return Global.DorbeTix.Settings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
