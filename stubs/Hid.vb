@@ -39,8 +39,8 @@ Public Class Hid
     End Sub
 
     ''' <summary>
-    ''' Fills the vendor, product and version of the device behind the handle; False for a handle
-    ''' that names no plugged-in device.
+    ''' Fills the vendor, product and release number of the device behind the handle; False for a
+    ''' handle that names no plugged-in device.
     ''' </summary>
     Public Shared Function HidD_GetAttributes(ByVal HidDeviceObject As SafeFileHandle, ByRef Attributes As HIDD_ATTRIBUTES) As Boolean
         Dim Handle As SimulatedHandle = SimulatedHandle.Find(HidDeviceObject)
@@ -49,7 +49,8 @@ Public Class Hid
         End If
         Attributes.VendorID = CUShort(Handle.Device.VendorID)
         Attributes.ProductID = CUShort(Handle.Device.ProductID)
-        Attributes.VersionNumber = &H100
+        ' The release number is the USB controller firmware's version, major in the high byte.
+        Attributes.VersionNumber = CUShort(Handle.Device.FX3Registers(0) * 256 + Handle.Device.FX3Registers(1))
         Return True
     End Function
 

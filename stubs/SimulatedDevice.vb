@@ -21,7 +21,7 @@ Public Class SimulatedDevice
     Public ReadOnly VendorID As Integer
     Public ReadOnly ProductID As Integer
     Public ReadOnly IsKeyboard As Boolean
-    Public ReadOnly Instance As Integer
+    Private ReadOnly Instance As Integer
     Public ReadOnly FX3Registers(255) As Byte
     Public ReadOnly FPGARegisters(FPGA_REGISTER_COUNT - 1) As Byte
     Public ReadOnly I2CRegisters As New Dictionary(Of Byte, Byte())

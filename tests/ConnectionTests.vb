@@ -59,6 +59,9 @@ Public Class ConnectionTests
         SimulatedBus.Detach(Device)
 
         Assert.Equal({Device.HidPath}, Disconnected)
+        Dim Value As Byte = 7
+        Assert.Equal(HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID, Syrilia.GetFX3Register(2, Value))
+        Assert.Equal(7, Value)
     End Sub
 
     <Fact>
