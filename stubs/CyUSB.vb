@@ -19,7 +19,8 @@ Namespace CyUSB
         Public Const DEVICES_CYUSB As Byte = &H1
 
         ''' <summary>
-        ''' The class of the driver whose devices a USBDeviceList holds.
+        ''' The driver class that the caller set. Every simulated bootloader sits on the CyUSB driver,
+        ''' so a USBDeviceList holds them whatever the class.
         ''' </summary>
         Friend Shared ClassGuid As Guid
 
