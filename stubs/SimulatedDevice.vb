@@ -5,7 +5,7 @@ Imports VBLibraries.Command.HIDCommand
 
 Public Class SimulatedDevice
 
-    Public Const SECTOR_SIZE As Integer = 65536
+    Private Const SECTOR_SIZE As Integer = 65536
     Private Const MAX_READ As Integer = 59
     Private Const MAX_WRITE As Integer = 56
     Private Const FPGA_CONTROL As Byte = 3
