@@ -284,6 +284,8 @@ Partial Public Class SYRILIA_2_USB3
                                 If (DevicePathName(memberIndex).Contains("mi_02") Or DevicePathName(memberIndex).Contains("mi_04")) Then
                                     myDeviceDetected = True
                                     myDevicePathName = DevicePathName(memberIndex)
+                                Else
+                                    hidHandle.Close()
                                 End If
                             Else
                                 myDeviceDetected = False
@@ -390,10 +392,10 @@ Partial Public Class SYRILIA_2_USB3
                         MyHid.DeviceAttributes.Size = Marshal.SizeOf(MyHid.DeviceAttributes)
                         Result = Hid.HidD_GetAttributes(hidHandle, MyHid.DeviceAttributes)
                         If Result Then
-                            If ((MyHid.DeviceAttributes.VendorID = VendorIDCypress And MyHid.DeviceAttributes.ProductID = ProductIDCypress) _
+                            If (((MyHid.DeviceAttributes.VendorID = VendorIDCypress And MyHid.DeviceAttributes.ProductID = ProductIDCypress) _
                                 Or (MyHid.DeviceAttributes.VendorID = VendorIDNIGENI And MyHid.DeviceAttributes.ProductID = ProductIDGalvirix) _
                                 Or (MyHid.DeviceAttributes.VendorID = VendorIDNIGENI And MyHid.DeviceAttributes.ProductID = ProductIDDalmevel) _
-                                Or (MyHid.DeviceAttributes.VendorID = VendorIDNIGENI And MyHid.DeviceAttributes.ProductID = ProductIDGalvirix4K And DevicePathName(memberIndex) = DevicePath)) Then
+                                Or (MyHid.DeviceAttributes.VendorID = VendorIDNIGENI And MyHid.DeviceAttributes.ProductID = ProductIDGalvirix4K)) And DevicePathName(memberIndex) = DevicePath) Then
                                 myDeviceDetected = True
                                 myDevicePathName = DevicePathName(memberIndex)
                             Else
@@ -517,6 +519,7 @@ Partial Public Class SYRILIA_2_USB3
                                     lDevicePathName(li) = DevicePathName(i)
                                     li += 1
                                 End If
+                                lHidHandle.Close()
                             Else
                                 lHidHandle.Close()
                             End If
@@ -565,6 +568,7 @@ Partial Public Class SYRILIA_2_USB3
         If Me.fileStreamdevicedata IsNot Nothing Then
             Me.fileStreamdevicedata.Flush()
             Me.fileStreamdevicedata.Close()
+            Me.fileStreamdevicedata = Nothing
         End If
         If ((hidHandle Is Nothing) = False) Then
             If (hidHandle.IsInvalid = False) Then
@@ -672,7 +676,7 @@ Partial Public Class SYRILIA_2_USB3
                 End If
             Next
 
-            If dev IsNot Nothing Then
+            If dev IsNot Nothing AndAlso dev.ProductID = &H4720 Then
                 Exit Do
             End If
 
@@ -1370,6 +1374,7 @@ Partial Public Class SYRILIA_2_USB3
             ' The file length must not exceed the region size reported for this flash layout.
             If FileLenght > SPILocation.Size Then
                 MsgBox("The image file is too big to fit in SPI EEPROM!")
+                MyBinaryRead.Close()
                 SPILocationProgramFromFile = False
                 Return SPILocationProgramFromFile
             End If
@@ -1403,6 +1408,7 @@ Partial Public Class SYRILIA_2_USB3
 
                     If (err) <> HIDCommand.ErrorCode.HID_NO_ERROR AndAlso err <> HIDCommand.ErrorCode.HID_BUSY Then
                         MessageBoxHIDErrorCode(err)
+                        MyBinaryRead.Close()
                         Return False
                     ElseIf err = HIDCommand.ErrorCode.HID_BUSY Then
                         Utils.Time.Wait(10)
@@ -2173,7 +2179,7 @@ Partial Public Class SYRILIA_2_USB3
                     End If
                     Array.Copy(ReportByte, 0, outputReportData, 1, objectLengthByte)
 
-                    If Me.fileStreamdevicedata.CanWrite Then
+                    If Me.fileStreamdevicedata IsNot Nothing AndAlso Me.fileStreamdevicedata.CanWrite Then
                         Try
                             Me.fileStreamdevicedata.Write(outputReportData, 0, outputReportData.Length)
                             bytesWritten = True

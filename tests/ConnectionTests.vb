@@ -3,6 +3,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub StartupAndConnectOpenTheDevicePastTheKeyboard()
+        Dim Older As SimulatedDevice = Plug(&H2997, &H1)
         Dim Device As SimulatedDevice = Plug(&H2997, &H4)
         Dim Syrilia As SYRILIA_2_USB3 = NewSyrilia()
         Dim Connected As New List(Of String)
@@ -12,7 +13,7 @@ Public Class ConnectionTests
         Syrilia.CloseConnection()
         Assert.True(Syrilia.Connect(Device.HidPath))
 
-        Assert.Equal({Device.HidPath, Device.HidPath}, Connected)
+        Assert.Equal({Older.HidPath, Device.HidPath}, Connected)
         Dim Value As Byte
         Assert.Equal(HIDCommand.ErrorCode.HID_ACK, Syrilia.GetFX3Register(2, Value))
         Assert.Equal(2, Value)
@@ -74,10 +75,15 @@ Public Class ConnectionTests
             AddHandler Syrilia.OnDebugReport, Sub(Sender, Report) Reports.Add(Report)
 
             Close(Syrilia)
+            Syrilia.Shutdown()
             SimulatedBus.Detach(Device)
 
             Assert.Equal({"disconnected"}, Reports)
+            Dim Value As Byte = 7
+            Assert.Equal(HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID, Syrilia.GetFX3Register(2, Value))
+            Assert.Equal(7, Value)
         Next
+        Assert.Empty(Messages)
     End Sub
 
     <Fact>
