@@ -1031,7 +1031,6 @@ Partial Public Class SYRILIA_2_USB3
 
             Dim MyBinaryWrite As New System.IO.BinaryWriter(System.IO.File.Open(Filename, FileMode.Create), System.Text.Encoding.Default)
             Dim Value As Byte() = New Byte(58) {}
-            Dim Lenght As Long = SPILocation.Size
             Try
                 Dim SPIAddress As ULong = SPILocation.FirstAddressActive
                 Dim AddressOffset As ULong = 0
@@ -1077,7 +1076,7 @@ Partial Public Class SYRILIA_2_USB3
                         Exit Function
                     End If
 
-                    RaiseEvent OnTaskProgression(Me, CInt(((AddressOffset * 100) / Lenght)))
+                    RaiseEvent OnTaskProgression(Me, CInt(((AddressOffset * 100) / SPILocation.Size)))
                     My.Application.DoEvents()
                 Loop While AddressOffset < SPILocation.Size
 
@@ -1182,12 +1181,12 @@ Partial Public Class SYRILIA_2_USB3
     Public Function UploadVideoProcessorToEEPROM(ByVal Firmware As String, Optional ByVal DeviceName As String = "", Optional ByVal fpgaVersion As Integer = 0) As Boolean
         Try
             Dim fi As New System.IO.FileInfo(Firmware)
-            Dim lenght As Long = fi.Length
+            Dim FileLength As Long = fi.Length
             ' The erase count is the file length in 65536-byte sectors, rounded up. For 200000
             ' bytes, 3.05 becomes 3 after CInt, and the remainder of 3392 adds one more, giving 4
             ' sectors.
-            Dim NumberOfSector As Integer = CInt(lenght / 65536)
-            If (lenght Mod 65536) > 0 Then
+            Dim NumberOfSector As Integer = CInt(FileLength / 65536)
+            If (FileLength Mod 65536) > 0 Then
                 NumberOfSector += 1
             End If
             ' StopFPGADownload runs before any erase. Its result is not checked, so a failed
@@ -1272,7 +1271,7 @@ Partial Public Class SYRILIA_2_USB3
 
             Try
                 Dim BinaryFile As New System.IO.FileInfo(Filename)
-                Dim FileLenght As Long = BinaryFile.Length
+                Dim FileLength As Long = BinaryFile.Length
                 Dim SPIAddress As ULong = SPILocation.FirstAddressActive
                 Dim AddressOffset As ULong = 0
 
@@ -1281,7 +1280,7 @@ Partial Public Class SYRILIA_2_USB3
                 End If
 
                 ' A file longer than the region fails before any read.
-                If FileLenght > SPILocation.Size Then
+                If FileLength > SPILocation.Size Then
                     MsgBox("The binary file is too big compare to SPI location!")
                     Return False
                 End If
@@ -1325,7 +1324,7 @@ Partial Public Class SYRILIA_2_USB3
                         AddressOffset += CType(IsValueRead, ULong)
                     End If
 
-                    ProgressBar.Value = CInt(((AddressOffset * 100) / FileLenght))
+                    ProgressBar.Value = CInt(((AddressOffset * 100) / FileLength))
                     My.Application.DoEvents()
                 Loop While (MyBinaryRead.PeekChar <> -1) AndAlso (AddressOffset < SPILocation.Size)
 
@@ -1366,13 +1365,13 @@ Partial Public Class SYRILIA_2_USB3
             End If
 
             Dim BinaryFile As New System.IO.FileInfo(Filename)
-            Dim FileLenght As Long = BinaryFile.Length
+            Dim FileLength As Long = BinaryFile.Length
             Dim MyBinaryRead As New System.IO.BinaryReader(System.IO.File.Open(Filename, FileMode.Open), System.Text.Encoding.Default)
             Dim Value As Byte() = New Byte(56 - 1) {}
             Dim CheckSum As ULong = 0
 
             ' The file length must not exceed the region size reported for this flash layout.
-            If FileLenght > SPILocation.Size Then
+            If FileLength > SPILocation.Size Then
                 MsgBox("The image file is too big to fit in SPI EEPROM!")
                 MyBinaryRead.Close()
                 SPILocationProgramFromFile = False
@@ -1387,10 +1386,10 @@ Partial Public Class SYRILIA_2_USB3
                 ' first. Byte 4 is then chosen so the five bytes sum to zero modulo 256. For a
                 ' 200000-byte file (0x00030D40) the bytes are 40 0D 03 00, their sum is 80, and
                 ' the checksum byte is (256 - 80) mod 256 = 176 (0xB0).
-                Value(0) = CByte(FileLenght And &HFF)
-                Value(1) = CByte((FileLenght And &HFF00) >> 8)
-                Value(2) = CByte((FileLenght And &HFF0000) >> 16)
-                Value(3) = CByte((FileLenght And &HFF000000) >> 24)
+                Value(0) = CByte(FileLength And &HFF)
+                Value(1) = CByte((FileLength And &HFF00) >> 8)
+                Value(2) = CByte((FileLength And &HFF0000) >> 16)
+                Value(3) = CByte((FileLength And &HFF000000) >> 24)
 
                 For Index As Integer = 0 To 3
                     CheckSum += Value(Index)
@@ -1462,7 +1461,7 @@ Partial Public Class SYRILIA_2_USB3
 
                         End If
                     End If
-                    RaiseEvent OnTaskProgression(Me, CInt(((AddressOffset * 100) / FileLenght)))
+                    RaiseEvent OnTaskProgression(Me, CInt(((AddressOffset * 100) / FileLength)))
                     My.Application.DoEvents()
                 Loop While (MyBinaryRead.PeekChar <> -1) AndAlso (AddressOffset < SPILocation.Size)
 
