@@ -1289,15 +1289,15 @@ Partial Public Class SYRILIA_2_USB3
                     My.Application.DoEvents()
                     System.Threading.Thread.Sleep(1)
 
-                    Dim IsValueRead As Integer = 0
+                    Dim BytesRead As Integer = 0
 
-                    IsValueRead = MyBinaryRead.Read(ValueFromFile, 0, 59)
+                    BytesRead = MyBinaryRead.Read(ValueFromFile, 0, 59)
 
-                    If IsValueRead > 0 Then
+                    If BytesRead > 0 Then
                         Dim err As HIDCommand.ErrorCode = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
 
                         While (err) <> HIDCommand.ErrorCode.HID_NO_ERROR
-                            err = ReadSPIEEPROM(SPIAddress, CByte(IsValueRead), ValueFromEEPROM)
+                            err = ReadSPIEEPROM(SPIAddress, CByte(BytesRead), ValueFromEEPROM)
 
                             If (err) <> HIDCommand.ErrorCode.HID_NO_ERROR AndAlso err <> HIDCommand.ErrorCode.HID_BUSY Then
                                 MessageBoxHIDErrorCode(err)
@@ -1312,7 +1312,7 @@ Partial Public Class SYRILIA_2_USB3
 
                         ' Only the bytes read from the file in this chunk are compared; any
                         ' further bytes in ValueFromEEPROM are ignored.
-                        For Index As Integer = 0 To IsValueRead - 1
+                        For Index As Integer = 0 To BytesRead - 1
                             If ValueFromEEPROM(Index) <> ValueFromFile(Index) Then
                                 Dim dummy As Boolean = True
                                 MsgBox(String.Format("Error at Address 0x{0:X6}: Data from EEPROM 0x{1:X2} != Data from File 0x{2:X2}", CULng(SPIAddress + Index), ValueFromEEPROM(Index), ValueFromFile(Index)))
@@ -1320,8 +1320,8 @@ Partial Public Class SYRILIA_2_USB3
                             End If
                         Next
 
-                        SPIAddress += CType(IsValueRead, ULong)
-                        AddressOffset += CType(IsValueRead, ULong)
+                        SPIAddress += CType(BytesRead, ULong)
+                        AddressOffset += CType(BytesRead, ULong)
                     End If
 
                     ProgressBar.Value = CInt(((AddressOffset * 100) / FileLength))
@@ -2122,7 +2122,7 @@ Partial Public Class SYRILIA_2_USB3
 
     Public Function GetEDIDVersion(ByRef version As Byte) As HIDCommand.ErrorCode
         Try
-            Dim ControlAltera As Byte = 0
+            Dim value As Byte = 0
             Dim ControlFX As Byte = 0
             Dim ret As HIDCommand.ErrorCode
 
@@ -2130,12 +2130,12 @@ Partial Public Class SYRILIA_2_USB3
 
             ' The returned code is that of this register 0x0C read. version changes only when this
             ' read answers ACK.
-            ret = GetFX3Register(&HC, ControlAltera)
+            ret = GetFX3Register(&HC, value)
 
             If ret = HIDCommand.ErrorCode.HID_ACK Then
                 Dim isSupportedTV As Boolean = True
                 Dim isSupportedHD As Boolean = True
-                version = ControlAltera
+                version = value
             End If
 
             Return ret
@@ -2407,17 +2407,17 @@ Partial Public Class SYRILIA_2_USB3
     End Sub
 
     Public Function StopFPGADownload() As HIDCommand.ErrorCode
-        Dim currentI2C As Byte
+        Dim controlRegister As Byte
         Dim result As HIDCommand.ErrorCode
-        result = GetFX3Register(&H4, currentI2C)
+        result = GetFX3Register(&H4, controlRegister)
         If result = HIDCommand.ErrorCode.HID_ACK Then
             ' This is a read-modify-write: bit 0 of controller register 4 is set and all other
             ' bits are kept. If the read fails, nothing is written.
-            currentI2C = currentI2C Or &H1
+            controlRegister = controlRegister Or &H1
         Else
             Return result
         End If
-        result = SetFX3Register(&H4, currentI2C)
+        result = SetFX3Register(&H4, controlRegister)
         Return result
     End Function
 
