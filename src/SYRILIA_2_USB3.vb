@@ -428,14 +428,6 @@ Partial Public Class SYRILIA_2_USB3
                     hidHandle.Close()
                     hidHandle = FileIO.CreateFile(Me.myDevicePathName, FileIO.GENERIC_READ Or FileIO.GENERIC_WRITE, FileIO.FILE_SHARE_READ Or FileIO.FILE_SHARE_WRITE, IntPtr.Zero, FileIO.OPEN_EXISTING, 0, 0)
 
-                    Try
-                        If hidHandle.IsClosed = False Then
-
-                        End If
-                    Catch ex As Exception
-
-                    End Try
-
                     If hidHandle.IsInvalid Then
                         exclusiveAccess = True
                         RaiseEvent OnDebugReport(Me, "The device is a system " + hidUsage + ".")
@@ -1305,16 +1297,10 @@ Partial Public Class SYRILIA_2_USB3
                             End If
                         End While
 
-                        Dim sizeMismatch As Boolean
-                        If ValueFromEEPROM.Length <> ValueFromFile.Length Then
-                            sizeMismatch = True
-                        End If
-
                         ' Only the bytes read from the file in this chunk are compared; any
                         ' further bytes in ValueFromEEPROM are ignored.
                         For Index As Integer = 0 To BytesRead - 1
                             If ValueFromEEPROM(Index) <> ValueFromFile(Index) Then
-                                Dim dummy As Boolean = True
                                 MsgBox(String.Format("Error at Address 0x{0:X6}: Data from EEPROM 0x{1:X2} != Data from File 0x{2:X2}", CULng(SPIAddress + Index), ValueFromEEPROM(Index), ValueFromFile(Index)))
                                 Return False
                             End If
@@ -2133,8 +2119,6 @@ Partial Public Class SYRILIA_2_USB3
             ret = GetFX3Register(&HC, value)
 
             If ret = HIDCommand.ErrorCode.HID_ACK Then
-                Dim isSupportedTV As Boolean = True
-                Dim isSupportedHD As Boolean = True
                 version = value
             End If
 
@@ -2153,9 +2137,7 @@ Partial Public Class SYRILIA_2_USB3
     ''' Returns False for an empty or Nothing command without touching the device.
     ''' </summary>
     Private Function SendReports(ByVal ReportByte() As Byte) As Boolean
-        Dim Index As Integer
         Dim objectLengthByte As Integer
-        Dim temp As String
         Dim outputReportData() As Byte = Nothing
         Try
             Dim bytesWritten As Boolean = False
@@ -2194,11 +2176,6 @@ Partial Public Class SYRILIA_2_USB3
                     If (bytesWritten = True) Then
                         RaiseEvent OnDebugReport(Me, "An Output report has been written.")
                         RaiseEvent OnTxReport(Me, outputReportData)
-                        Dim Data As String = "[TX]:"
-                        For Index = 1 To UBound(outputReportData)
-                            temp = String.Format("{0:X2}", outputReportData(Index))
-                            Data = Data + " " + temp
-                        Next Index
                         Return True
 
                     End If
@@ -2244,9 +2221,7 @@ Partial Public Class SYRILIA_2_USB3
     Private Function ReceivedReports(ByRef Answer As Byte()) As Boolean
 
 
-        Dim Index As Integer
         Dim objectLengthByte As Integer
-        Dim temp As String
         Dim inputReportData() As Byte = Nothing
 
         Dim bytesRead As Boolean
@@ -2265,12 +2240,6 @@ Partial Public Class SYRILIA_2_USB3
                     bytesRead = MyHid.GetInputReportViaControlTransfer(hidHandle, inputReportData)
                     If (bytesRead = True) Then
                         RaiseEvent OnRxReport(Me, inputReportData)
-                        Dim Data As String = "[RX]:"
-                        For Index = 1 To UBound(inputReportData)
-                            temp = String.Format("{0:X2} ", inputReportData(Index))
-                            Data = Data + " " + temp
-                        Next
-
                         ' Byte 0 of the input report is the report ID and is left out of Answer,
                         ' so a 65-byte report gives a 64-byte Answer.
                         objectLengthByte = inputReportData.Length - 1
@@ -2452,8 +2421,7 @@ Partial Public Class SYRILIA_2_USB3
         Using Stream As FileStream = New FileStream(Firmware, FileMode.Open, FileAccess.Read)
             ' An empty file gives Length - 1 = -1, and so a zero-length array.
             Dim fileData(CInt(Stream.Length - 1)) As Byte
-            Dim bytesInStream As Integer = CInt(Stream.Length)
-            Dim bytesToRead As Integer = bytesInStream
+            Dim bytesToRead As Integer = CInt(Stream.Length)
             Dim index As Integer = 0
 
             While bytesToRead > 0
@@ -2468,8 +2436,6 @@ Partial Public Class SYRILIA_2_USB3
                 index += n
                 bytesToRead -= n
             End While
-
-            bytesInStream = fileData.Length
 
             If CBool((fileData(0) = &HFF) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &HFF) _
                 And (fileData(8) = &HFF) And (fileData(9) = &HFF) And (fileData(10) = &HFF) And (fileData(11) = &HFF) And (fileData(12) = &HFF) And (fileData(13) = &HFF) And (fileData(14) = &HFF) And (fileData(15) = &HFF) _
@@ -2487,8 +2453,7 @@ Partial Public Class SYRILIA_2_USB3
     Public Function VerifyUsbControllerFirmware(ByVal Firmware As String) As Boolean
         Using Stream As FileStream = New FileStream(Firmware, FileMode.Open, FileAccess.Read)
             Dim fileData(CInt(Stream.Length - 1)) As Byte
-            Dim bytesInStream As Integer = CInt(Stream.Length)
-            Dim bytesToRead As Integer = bytesInStream
+            Dim bytesToRead As Integer = CInt(Stream.Length)
             Dim index As Integer = 0
 
             While bytesToRead > 0
@@ -2501,8 +2466,6 @@ Partial Public Class SYRILIA_2_USB3
                 index += n
                 bytesToRead -= n
             End While
-
-            bytesInStream = fileData.Length
 
             If CBool((fileData(0) = &H43) And (fileData(1) = &H59)) Then
                 Return True
@@ -2518,8 +2481,7 @@ Partial Public Class SYRILIA_2_USB3
     Public Function VerifyEdidFirmware(ByVal Firmware As String) As Boolean
         Using Stream As FileStream = New FileStream(Firmware, FileMode.Open, FileAccess.Read)
             Dim fileData(CInt(Stream.Length - 1)) As Byte
-            Dim bytesInStream As Integer = CInt(Stream.Length)
-            Dim bytesToRead As Integer = bytesInStream
+            Dim bytesToRead As Integer = CInt(Stream.Length)
             Dim index As Integer = 0
 
             While bytesToRead > 0
@@ -2532,8 +2494,6 @@ Partial Public Class SYRILIA_2_USB3
                 index += n
                 bytesToRead -= n
             End While
-
-            bytesInStream = fileData.Length
 
             If CBool((fileData(0) = &H0) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &H0)) Then
                 Return True
