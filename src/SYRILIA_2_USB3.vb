@@ -334,14 +334,14 @@ Partial Public Class SYRILIA_2_USB3
                         RaiseEvent OnDebugReport(Me, "Applications can access Feature reports only.")
                     Else
                         If Me.MyHid.Capabilities.InputReportByteLength > 0 Then
-                            Array.Resize(inputReportData, CInt(Me.MyHid.Capabilities.InputReportByteLength))
+                            Array.Resize(inputReportData, Me.MyHid.Capabilities.InputReportByteLength)
                             ' The FileStream takes over hidHandle, and closing the stream in
                             ' CloseCommunications also releases the handle. Writes are
                             ' synchronous.
                             fileStreamdevicedata = New FileStream(hidHandle, System.IO.FileAccess.ReadWrite, inputReportData.Length, False)
                         End If
                         If Me.MyHid.Capabilities.OutputReportByteLength > 0 Then
-                            Array.Resize(outputReportData, CInt(Me.MyHid.Capabilities.OutputReportByteLength))
+                            Array.Resize(outputReportData, Me.MyHid.Capabilities.OutputReportByteLength)
                         End If
 
                         RaiseEvent OnDeviceConnected(Me, Me.myDevicePathName)
@@ -435,7 +435,7 @@ Partial Public Class SYRILIA_2_USB3
                         RaiseEvent OnDebugReport(Me, "Applications can access Feature reports only.")
                     Else
                         If MyHid.Capabilities.InputReportByteLength > 0 Then
-                            Array.Resize(inputReportData, CInt(MyHid.Capabilities.InputReportByteLength))
+                            Array.Resize(inputReportData, MyHid.Capabilities.InputReportByteLength)
                             Try
                                 ' Write access is enough here because ReceivedReports fetches
                                 ' input reports by control transfer on hidHandle, never through
@@ -447,7 +447,7 @@ Partial Public Class SYRILIA_2_USB3
 
                         End If
                         If MyHid.Capabilities.OutputReportByteLength > 0 Then
-                            Array.Resize(outputReportData, CInt(MyHid.Capabilities.OutputReportByteLength))
+                            Array.Resize(outputReportData, MyHid.Capabilities.OutputReportByteLength)
                         End If
 
                         RaiseEvent OnDeviceConnected(Me, Me.myDevicePathName)
@@ -1306,8 +1306,8 @@ Partial Public Class SYRILIA_2_USB3
                             End If
                         Next
 
-                        SPIAddress += CType(BytesRead, ULong)
-                        AddressOffset += CType(BytesRead, ULong)
+                        SPIAddress += BytesRead
+                        AddressOffset += BytesRead
                     End If
 
                     ProgressBar.Value = CInt(((AddressOffset * 100) / FileLength))
@@ -2148,7 +2148,7 @@ Partial Public Class SYRILIA_2_USB3
 
             If (hidHandle.IsInvalid = False) Then
                 If MyHid.Capabilities.OutputReportByteLength > 0 Then
-                    Array.Resize(outputReportData, CInt(MyHid.Capabilities.OutputReportByteLength))
+                    Array.Resize(outputReportData, MyHid.Capabilities.OutputReportByteLength)
                     ' Byte 0 of the output report is the report ID, 0 here. The command is copied
                     ' from byte 1 and cut to OutputReportByteLength - 1 bytes. With a 65-byte
                     ' report at most 64 command bytes are sent, and shorter commands are padded
@@ -2235,7 +2235,7 @@ Partial Public Class SYRILIA_2_USB3
                 If MyHid.Capabilities.InputReportByteLength > 0 Then
 
 
-                    Array.Resize(inputReportData, CInt(MyHid.Capabilities.InputReportByteLength))
+                    Array.Resize(inputReportData, MyHid.Capabilities.InputReportByteLength)
 
                     bytesRead = MyHid.GetInputReportViaControlTransfer(hidHandle, inputReportData)
                     If (bytesRead = True) Then
@@ -2437,9 +2437,9 @@ Partial Public Class SYRILIA_2_USB3
                 bytesToRead -= n
             End While
 
-            If CBool((fileData(0) = &HFF) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &HFF) _
+            If (fileData(0) = &HFF) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &HFF) _
                 And (fileData(8) = &HFF) And (fileData(9) = &HFF) And (fileData(10) = &HFF) And (fileData(11) = &HFF) And (fileData(12) = &HFF) And (fileData(13) = &HFF) And (fileData(14) = &HFF) And (fileData(15) = &HFF) _
-                And (fileData(16) = &HAA) And (fileData(17) = &H99) And (fileData(18) = &H55) And (fileData(19) = &H66)) Then
+                And (fileData(16) = &HAA) And (fileData(17) = &H99) And (fileData(18) = &H55) And (fileData(19) = &H66) Then
                 Return True
             End If
 
@@ -2467,7 +2467,7 @@ Partial Public Class SYRILIA_2_USB3
                 bytesToRead -= n
             End While
 
-            If CBool((fileData(0) = &H43) And (fileData(1) = &H59)) Then
+            If (fileData(0) = &H43) And (fileData(1) = &H59) Then
                 Return True
             End If
 
@@ -2495,7 +2495,7 @@ Partial Public Class SYRILIA_2_USB3
                 bytesToRead -= n
             End While
 
-            If CBool((fileData(0) = &H0) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &H0)) Then
+            If (fileData(0) = &H0) And (fileData(1) = &HFF) And (fileData(2) = &HFF) And (fileData(3) = &HFF) And (fileData(4) = &HFF) And (fileData(5) = &HFF) And (fileData(6) = &HFF) And (fileData(7) = &H0) Then
                 Return True
             End If
 
