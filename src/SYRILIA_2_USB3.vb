@@ -1408,23 +1408,22 @@ Partial Public Class SYRILIA_2_USB3
 
             Try
                 Dim AddressOffset As ULong = 0
-                Dim amountOfByteread As Integer
+                Dim BytesRead As Integer
                 Do
                     My.Application.DoEvents()
                     System.Threading.Thread.Sleep(1)
-                    amountOfByteread = 0
                     ' Data goes out 56 bytes per write command, while the backup and verify passes
                     ' read 59 at a time. They still line up because the address advances by
                     ' exactly the bytes written.
-                    amountOfByteread = MyBinaryRead.Read(Value, 0, 56)
+                    BytesRead = MyBinaryRead.Read(Value, 0, 56)
 
-                    If amountOfByteread > 0 Then
+                    If BytesRead > 0 Then
                         If (Value Is Nothing = False) AndAlso (Value.Length > 0) Then
                             ' The buffer is shrunk only on the short final read, so the last write
                             ' carries no bytes left over from the previous chunk. A 200000-byte
                             ' file gives 3571 full 56-byte writes and a final write of 24.
-                            If amountOfByteread <> Value.Length Then
-                                ReDim Preserve Value(amountOfByteread - 1)
+                            If BytesRead <> Value.Length Then
+                                ReDim Preserve Value(BytesRead - 1)
                             End If
                             Dim err As HIDCommand.ErrorCode = HIDCommand.ErrorCode.HID_NO_RESPONSE_OR_INVALID
 
@@ -1442,8 +1441,8 @@ Partial Public Class SYRILIA_2_USB3
                                 End If
                             End While
 
-                            SPIAddress += amountOfByteread
-                            AddressOffset += amountOfByteread
+                            SPIAddress += BytesRead
+                            AddressOffset += BytesRead
 
                         End If
                     End If
